@@ -151,7 +151,7 @@ tryagain:
         Dim FBuff(PartSize) As Byte
         Dim FNum As Integer
         FNum = FreeFile()
-        FileOpen(FNum, FileOut, OpenMode.Binary)
+        FileOpen(FNum, FileOut, OpenMode.Binary, OpenAccess.Read, OpenShare.Shared)
         FileLen = LOF(FNum)
 
         ' Reads in chunks of PartSize + 1 bytes, since VB array bounds are inclusive. The last

@@ -91,7 +91,7 @@ Partial Module Zaldero
         MainSocket.StopServer()
         MainSocket = Nothing
         KillThreads()
-        Kill(AppPath & "\data\temp\*.out")
+        If Dir(AppPath & "\data\temp\*.out") <> "" Then Kill(AppPath & "\data\temp\*.out")
         End
     End Sub
 

@@ -23,4 +23,12 @@ Public Class ServingTests
         Assert.StartsWith("HTTP/1.0 404 Not Found", Missing)
         Assert.EndsWith(vbCrLf & vbCrLf & Shipped("data/e_page/404.e_page"), Missing)
     End Sub
+
+    <Fact>
+    Public Sub AnswersTwoRequestsForOneFileSentTogether()
+        Dim First = Zaldero.Send("/")
+        Dim Second = Zaldero.Send("/")
+        Assert.EndsWith(Shipped("htdocs/index.html"), Server.Answer(First))
+        Assert.EndsWith(Shipped("htdocs/index.html"), Server.Answer(Second))
+    End Sub
 End Class
