@@ -158,7 +158,7 @@ tryagain:
         ' chunk is resized to the bytes left. For a 10000-byte file that gives 8193 bytes, then
         ' 1807. An empty file sends no headers at all.
         Do Until EOF(FNum)
-            If StartAt + PartSize > FileLen Then
+            If StartAt + PartSize >= FileLen Then
                 ReDim FBuff(FileLen - StartAt - 1)
             End If
             FileGet(FNum, FBuff)

@@ -25,6 +25,21 @@ Public Class ServingTests
     End Sub
 
     <Fact>
+    Public Sub ServesAFileFromASubfolderByteForByte()
+        Directory.CreateDirectory(Path.Combine(Zaldero.Folder, "htdocs/docs"))
+        File.WriteAllText(Path.Combine(Zaldero.Folder, "htdocs/docs/read me.txt"), "Hello")
+        ' 8192 bytes: one byte short of the chunk that BeginTransfer reads at a time.
+        Dim Bytes As Byte() = Enumerable.Range(0, 8192).Select(Function(i) CByte(i Mod 256)).ToArray()
+        File.WriteAllBytes(Path.Combine(Zaldero.Folder, "htdocs/docs/bytes.png"), Bytes)
+        Dim Text As String = Zaldero.Request("/docs/read%20me.txt")
+        Assert.StartsWith("HTTP/1.0 200 OK", Text)
+        Assert.EndsWith("Content-Length: 5" & vbCrLf & "Connection: close" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & "Hello", Text)
+        Dim Image As String = Zaldero.Request("/docs/bytes.png")
+        Assert.Contains("Content-Length: 8192", Image)
+        Assert.EndsWith("Content-Type: image/png" & vbCrLf & vbCrLf & Server.Latin1.GetString(Bytes), Image)
+    End Sub
+
+    <Fact>
     Public Sub AnswersTwoRequestsForOneFileSentTogether()
         Dim First = Zaldero.Send("/")
         Dim Second = Zaldero.Send("/")
