@@ -1,3 +1,5 @@
+Imports System.IO.Compression
+
 ''' <summary>
 ''' Console commands typed into a server of each test's own.
 ''' </summary>
@@ -13,6 +15,41 @@ Public Class ConsoleTests
             Zaldero.Type("exit")
             Assert.True(Zaldero.Program.WaitForExit(20000))
             Assert.Equal(0, Zaldero.Program.ExitCode)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RefusesBannedAddressesAfterReloadCfg()
+        Using Zaldero As New Server
+            File.WriteAllText(Path.Combine(Zaldero.Folder, "data/conf/banned.cfg"), "127.0.0.1" & vbCrLf)
+            Zaldero.Type("reload_cfg")
+            Zaldero.WaitFor("Reloaded")
+            Dim Banned As String = Zaldero.Request("/")
+            Assert.StartsWith("HTTP/1.0 403 Unauthorized", Banned)
+            Assert.EndsWith(File.ReadAllText(Path.Combine(Zaldero.Folder, "data/e_page/403.e_page")), Banned)
+            File.WriteAllText(Path.Combine(Zaldero.Folder, "data/conf/banned.cfg"), "")
+            Zaldero.Type("reload_cfg")
+            Zaldero.WaitFor("Reloaded")
+            Assert.StartsWith("HTTP/1.0 200 OK", Zaldero.Request("/"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeflatesHtmlAndExitDeletesTheTempFile()
+        Using Zaldero As New Server
+            Zaldero.Edit("data/conf/httpd.cfg", "compression=False", "compression=True")
+            Zaldero.Type("reload_cfg")
+            Zaldero.WaitFor("Reloaded")
+            Dim Text As String = Zaldero.Request("/", Headers:="Accept-Encoding: gzip, deflate" & vbCrLf)
+            Assert.Contains("Content-Encoding: deflate", Text)
+            Dim Body As New MemoryStream(Server.Latin1.GetBytes(Text.Substring(Text.IndexOf(vbCrLf & vbCrLf) + 4)))
+            Using Inflated As New StreamReader(New DeflateStream(Body, CompressionMode.Decompress))
+                Assert.Equal(File.ReadAllText(Path.Combine(Zaldero.Folder, "htdocs/index.html")) & "     ", Inflated.ReadToEnd())
+            End Using
+            Assert.NotEmpty(Directory.GetFiles(Path.Combine(Zaldero.Folder, "data/temp"), "compressed*.out"))
+            Zaldero.Type("exit")
+            Assert.True(Zaldero.Program.WaitForExit(20000))
+            Assert.Empty(Directory.GetFiles(Path.Combine(Zaldero.Folder, "data/temp"), "compressed*.out"))
         End Using
     End Sub
 End Class

@@ -40,6 +40,34 @@ Public Class ServingTests
     End Sub
 
     <Fact>
+    Public Sub KeepsRequestsInsideHtdocsAndLogsThem()
+        File.WriteAllText(Path.Combine(Zaldero.Folder, "secret.txt"), "Secret")
+        Dim Outside As String = Zaldero.Request("/../secret.txt")
+        Assert.StartsWith("HTTP/1.0 404 Not Found", Outside)
+        Assert.EndsWith(Shipped("data/e_page/404.e_page"), Outside)
+        Zaldero.Request("/")
+        Dim Log As String = Shipped("data/logs/Access.log")
+        Assert.Contains("[127.0.0.1] 404 File not Found - " & vbCrLf, Log)
+        Assert.Contains("[127.0.0.1] Request for - " & Zaldero.Folder & "\htdocs\index.html" & vbCrLf, Log)
+    End Sub
+
+    <Fact>
+    Public Sub ServesEnabledVirtualHostsOnly()
+        Dim Site As String = Path.Combine(Zaldero.Folder, "site")
+        Directory.CreateDirectory(Site)
+        File.WriteAllText(Path.Combine(Site, "home.html"), "Home")
+        File.WriteAllText(Path.Combine(Zaldero.Folder, "data/conf/vhost.cfg"),
+            "[on.test:80]" & vbCrLf & "htdocs=" & Site & vbCrLf & "indexpage=home.html" & vbCrLf & "enabled=1" & vbCrLf &
+            "[off.test:80]" & vbCrLf & "htdocs=" & Site & vbCrLf & "enabled=0" & vbCrLf)
+        Dim Enabled As String = Zaldero.Request("/", "on.test:80")
+        Assert.StartsWith("HTTP/1.0 200 OK", Enabled)
+        Assert.EndsWith(vbCrLf & vbCrLf & "Home", Enabled)
+        Dim Disabled As String = Zaldero.Request("/", "off.test:80")
+        Assert.StartsWith("HTTP/1.0 200 OK", Disabled)
+        Assert.EndsWith(vbCrLf & vbCrLf & Shipped("data/e_page/403.e_page"), Disabled)
+    End Sub
+
+    <Fact>
     Public Sub AnswersTwoRequestsForOneFileSentTogether()
         Dim First = Zaldero.Send("/")
         Dim Second = Zaldero.Send("/")
