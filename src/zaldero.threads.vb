@@ -3,7 +3,7 @@ Partial Module Zaldero
     ''' Creates the worker of each of the 36 slots, joins its events to the module's handlers and
     ''' starts its thread, which suspends itself until MainSocket_evDataReceived resumes it.
     ''' </summary>
-    Public Sub InitThreading()
+    Private Sub InitThreading()
         Dim i As Integer
         For i = LBound(WThread) To UBound(WThread)
             WThread(i) = New MyThread
