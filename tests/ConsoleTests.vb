@@ -21,13 +21,13 @@ Public Class ConsoleTests
     <Fact>
     Public Sub RefusesBannedAddressesAfterReloadCfg()
         Using Zaldero As New Server
-            File.WriteAllText(Path.Combine(Zaldero.Folder, "data/conf/banned.cfg"), "127.0.0.1" & vbCrLf)
+            Zaldero.Write("data/conf/banned.cfg", "127.0.0.1" & vbCrLf)
             Zaldero.Type("reload_cfg")
             Zaldero.WaitFor("Reloaded")
             Dim Banned As String = Zaldero.Request("/")
             Assert.StartsWith("HTTP/1.0 403 Unauthorized", Banned)
-            Assert.EndsWith(File.ReadAllText(Path.Combine(Zaldero.Folder, "data/e_page/403.e_page")), Banned)
-            File.WriteAllText(Path.Combine(Zaldero.Folder, "data/conf/banned.cfg"), "")
+            Assert.EndsWith(Zaldero.Read("data/e_page/403.e_page"), Banned)
+            Zaldero.Write("data/conf/banned.cfg", "")
             Zaldero.Type("reload_cfg")
             Zaldero.WaitFor("Reloaded")
             Assert.StartsWith("HTTP/1.0 200 OK", Zaldero.Request("/"))
@@ -44,7 +44,7 @@ Public Class ConsoleTests
             Assert.Contains("Content-Encoding: deflate", Text)
             Dim Body As New MemoryStream(Server.Latin1.GetBytes(Text.Substring(Text.IndexOf(vbCrLf & vbCrLf) + 4)))
             Using Inflated As New StreamReader(New DeflateStream(Body, CompressionMode.Decompress))
-                Assert.Equal(File.ReadAllText(Path.Combine(Zaldero.Folder, "htdocs/index.html")) & "     ", Inflated.ReadToEnd())
+                Assert.Equal(Zaldero.Read("htdocs/index.html") & "     ", Inflated.ReadToEnd())
             End Using
             Assert.NotEmpty(Directory.GetFiles(Path.Combine(Zaldero.Folder, "data/temp"), "compressed*.out"))
             Zaldero.Type("exit")

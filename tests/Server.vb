@@ -43,8 +43,15 @@ Public Class Server
 
     ''' <summary>Replaces text in a file of the run folder.</summary>
     Public Sub Edit(ByVal Name As String, ByVal OldText As String, ByVal NewText As String)
-        Dim FullName As String = Path.Combine(Folder, Name)
-        File.WriteAllText(FullName, File.ReadAllText(FullName).Replace(OldText, NewText))
+        Write(Name, Read(Name).Replace(OldText, NewText))
+    End Sub
+
+    Public Function Read(ByVal Name As String) As String
+        Return File.ReadAllText(Path.Combine(Folder, Name))
+    End Function
+
+    Public Sub Write(ByVal Name As String, ByVal Text As String)
+        File.WriteAllText(Path.Combine(Folder, Name), Text)
     End Sub
 
     ''' <summary>Types a command at the console; WaitFor then sees only what came after it.</summary>

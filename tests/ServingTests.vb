@@ -9,25 +9,21 @@ Public Class ServingTests
         Me.Zaldero = Zaldero
     End Sub
 
-    Private Function Shipped(ByVal Name As String) As String
-        Return File.ReadAllText(Path.Combine(Zaldero.Folder, Name))
-    End Function
-
     <Fact>
     Public Sub ServesTheIndexPageAndThe404Page()
         Dim Index As String = Zaldero.Request("/")
         Assert.StartsWith("HTTP/1.0 200 OK", Index)
         Assert.Contains("Content-Type: text/html", Index)
-        Assert.EndsWith(vbCrLf & vbCrLf & Shipped("htdocs/index.html"), Index)
+        Assert.EndsWith(vbCrLf & vbCrLf & Zaldero.Read("htdocs/index.html"), Index)
         Dim Missing As String = Zaldero.Request("/nothing-here.html")
         Assert.StartsWith("HTTP/1.0 404 Not Found", Missing)
-        Assert.EndsWith(vbCrLf & vbCrLf & Shipped("data/e_page/404.e_page"), Missing)
+        Assert.EndsWith(vbCrLf & vbCrLf & Zaldero.Read("data/e_page/404.e_page"), Missing)
     End Sub
 
     <Fact>
     Public Sub ServesAFileFromASubfolderByteForByte()
         Directory.CreateDirectory(Path.Combine(Zaldero.Folder, "htdocs/docs"))
-        File.WriteAllText(Path.Combine(Zaldero.Folder, "htdocs/docs/read me.txt"), "Hello")
+        Zaldero.Write("htdocs/docs/read me.txt", "Hello")
         ' 8192 bytes: one byte short of the chunk that BeginTransfer reads at a time.
         Dim Bytes As Byte() = Enumerable.Range(0, 8192).Select(Function(i) CByte(i Mod 256)).ToArray()
         File.WriteAllBytes(Path.Combine(Zaldero.Folder, "htdocs/docs/bytes.png"), Bytes)
@@ -41,12 +37,12 @@ Public Class ServingTests
 
     <Fact>
     Public Sub KeepsRequestsInsideHtdocsAndLogsThem()
-        File.WriteAllText(Path.Combine(Zaldero.Folder, "secret.txt"), "Secret")
+        Zaldero.Write("secret.txt", "Secret")
         Dim Outside As String = Zaldero.Request("/../secret.txt")
         Assert.StartsWith("HTTP/1.0 404 Not Found", Outside)
-        Assert.EndsWith(Shipped("data/e_page/404.e_page"), Outside)
+        Assert.EndsWith(Zaldero.Read("data/e_page/404.e_page"), Outside)
         Zaldero.Request("/")
-        Dim Log As String = Shipped("data/logs/Access.log")
+        Dim Log As String = Zaldero.Read("data/logs/Access.log")
         Assert.Contains("[127.0.0.1] 404 File not Found - " & vbCrLf, Log)
         Assert.Contains("[127.0.0.1] Request for - " & Zaldero.Folder & "\htdocs\index.html" & vbCrLf, Log)
     End Sub
@@ -55,8 +51,8 @@ Public Class ServingTests
     Public Sub ServesEnabledVirtualHostsOnly()
         Dim Site As String = Path.Combine(Zaldero.Folder, "site")
         Directory.CreateDirectory(Site)
-        File.WriteAllText(Path.Combine(Site, "home.html"), "Home")
-        File.WriteAllText(Path.Combine(Zaldero.Folder, "data/conf/vhost.cfg"),
+        Zaldero.Write("site/home.html", "Home")
+        Zaldero.Write("data/conf/vhost.cfg",
             "[on.test:80]" & vbCrLf & "htdocs=" & Site & vbCrLf & "indexpage=home.html" & vbCrLf & "enabled=1" & vbCrLf &
             "[off.test:80]" & vbCrLf & "htdocs=" & Site & vbCrLf & "enabled=0" & vbCrLf)
         Dim Enabled As String = Zaldero.Request("/", "on.test:80")
@@ -64,14 +60,14 @@ Public Class ServingTests
         Assert.EndsWith(vbCrLf & vbCrLf & "Home", Enabled)
         Dim Disabled As String = Zaldero.Request("/", "off.test:80")
         Assert.StartsWith("HTTP/1.0 200 OK", Disabled)
-        Assert.EndsWith(vbCrLf & vbCrLf & Shipped("data/e_page/403.e_page"), Disabled)
+        Assert.EndsWith(vbCrLf & vbCrLf & Zaldero.Read("data/e_page/403.e_page"), Disabled)
     End Sub
 
     <Fact>
     Public Sub AnswersTwoRequestsForOneFileSentTogether()
         Dim First = Zaldero.Send("/")
         Dim Second = Zaldero.Send("/")
-        Assert.EndsWith(Shipped("htdocs/index.html"), Server.Answer(First))
-        Assert.EndsWith(Shipped("htdocs/index.html"), Server.Answer(Second))
+        Assert.EndsWith(Zaldero.Read("htdocs/index.html"), Server.Answer(First))
+        Assert.EndsWith(Zaldero.Read("htdocs/index.html"), Server.Answer(Second))
     End Sub
 End Class
