@@ -51,6 +51,7 @@ tryagain:
         Dim cIniFile As New IniFile(AppPath & "\data\conf\vhost.cfg")
         Dim StrFileName As String
         Dim StrAHost As String
+        Dim StrTypeName As String
         Dim ECode As Integer
         Dim i As Integer
         ' One instance serves many requests, so the encoding flags are reset each time.
@@ -91,9 +92,8 @@ tryagain:
                 End If
             Else
                 WriteAccess("[" & StrAHost & "] Request for disabled VHost - " & StrFileName)
-                ' ECode stays 0 here, so this page goes out under a 200 status line.
                 StrFileName = AppPath & "\data\e_page\403.e_page"
-                ECode = 0
+                ECode = 403
             End If
         End If
 
@@ -109,6 +109,8 @@ tryagain:
             End If
         End If
 
+        ' The Content-Type comes from this file, also when a compressed copy of it is sent.
+        StrTypeName = StrFileName
         If GetFileInfo(StrFileName) = "text/html" Or Left(GetFileInfo(StrFileName), 5) = ".image" Then
             Dim elements() As String
             If Compression = True Then
@@ -117,32 +119,38 @@ tryagain:
                 elements = Split(Headers.Encoding, ",")
                 For i = 0 To UBound(elements)
                     If elements(i) = "gzip" Then
-                        UsingDeflate = True
+                        UsingGzip = True
                         Exit For
                     ElseIf elements(i) = "deflate" Then
                         UsingDeflate = True
                         Exit For
                     End If
                 Next
-                ' CompressIt returns the temp slot number, or 0 if compression failed.
-                i = CompressIt(StrFileName)
-                System.Threading.Thread.Sleep(500)
-                StrFileName = AppPath & "\data\temp\compressed" & i & ".out"
+                ' Only a client that accepts gzip or deflate gets the page compressed.
+                If UsingGzip = True Or UsingDeflate = True Then
+                    ' CompressIt returns the temp slot number, or -1 if compression failed.
+                    i = CompressIt(StrFileName)
+                    System.Threading.Thread.Sleep(500)
+                    If i <> -1 Then StrFileName = AppPath & "\data\temp\compressed" & i & ".out"
+                End If
             End If
         End If
         ' The ban check runs last, so it replaces whatever file was chosen above, compressed or
-        ' not.
+        ' not, and the 403 page goes out uncompressed.
         If IsBanned(StrAHost) = True Then
             ECode = 403
             WriteAccess("[" & StrAHost & "] ** Banned user requested a file - " & StrFileName)
             StrFileName = AppPath & "\data\e_page\403.e_page"
+            StrTypeName = StrFileName
+            UsingGzip = False
+            UsingDeflate = False
         End If
-        Return BeginTransfer(StrFileName, ECode, GuidSocket)
+        Return BeginTransfer(StrFileName, ECode, GuidSocket, StrTypeName)
 tryagain:
         Return Err.Description
     End Function
 
-    Public Function BeginTransfer(ByVal FileOut As String, ByVal ECode As Integer, ByVal GuidSocket As Guid) As String
+    Public Function BeginTransfer(ByVal FileOut As String, ByVal ECode As Integer, ByVal GuidSocket As Guid, ByVal TypeName As String) As String
         Dim FileLen As Long
         Dim StartAt As Long
         On Error GoTo tryagain
@@ -153,10 +161,12 @@ tryagain:
         FNum = FreeFile()
         FileOpen(FNum, FileOut, OpenMode.Binary, OpenAccess.Read, OpenShare.Shared)
         FileLen = LOF(FNum)
+        ' An empty file sends its headers alone.
+        If FileLen = 0 Then MainSocket.Send(GuidSocket, Me.SendHeaders(FileLen, TypeName, "", ECode))
 
         ' Reads in chunks of PartSize + 1 bytes, since VB array bounds are inclusive. The last
         ' chunk is resized to the bytes left. For a 10000-byte file that gives 8193 bytes, then
-        ' 1807. An empty file sends no headers at all.
+        ' 1807.
         Do Until EOF(FNum)
             If StartAt + PartSize >= FileLen Then
                 ReDim FBuff(FileLen - StartAt - 1)
@@ -166,8 +176,8 @@ tryagain:
             If HaveHead = False Then
                 ' The headers go out in the same Send as the first chunk. Content-Length is the
                 ' length of the file actually sent, so after compression it is the temp file's
-                ' size.
-                MainSocket.Send(GuidSocket, Me.SendHeaders(FileLen, FileOut, "", ECode) & System.Text.Encoding.Default.GetString(FBuff))
+                ' size, while Content-Type is that of TypeName, the file before compression.
+                MainSocket.Send(GuidSocket, Me.SendHeaders(FileLen, TypeName, "", ECode) & System.Text.Encoding.Default.GetString(FBuff))
                 HaveHead = True
             Else
                 MainSocket.Send(GuidSocket, System.Text.Encoding.Default.GetString(FBuff))
@@ -298,13 +308,16 @@ BailNow:
         Dim CompDat() As Byte
 
         Try
-            ' Picks one of 51 temp slots, 0 to 50. Any old file in that slot is deleted first.
-            intNum = RandomNumber(0, 50)
+            ' Each worker has a temp slot of its own, numbered by its index, so no two requests
+            ' share one. Any old file in that slot is deleted first.
+            intNum = MyIndex
             StrCompressed = AppPath & "\data\temp\compressed" & intNum & ".out"
             intFNum = FreeFile()
 
             If IO.File.Exists(StrCompressed) Then Kill(StrCompressed)
-            Dim sr As New System.IO.StreamReader(StrFile, True)
+            ' The text is read and later written back in the default encoding, so each byte of
+            ' the file comes through as it is.
+            Dim sr As New System.IO.StreamReader(StrFile, System.Text.Encoding.Default, False)
             StrNoComp = sr.ReadToEnd()
             sr.Close()
             StrNoComp = StrNoComp & "     "
@@ -321,8 +334,12 @@ BailNow:
             Return intNum
         Catch ex As Exception
             WriteELog("Compression Error: " & Err.Description)
+            FileClose(intFNum)
+            ' The page then goes out uncompressed.
+            UsingGzip = False
+            UsingDeflate = False
         End Try
-        Return Nothing
+        Return -1
     End Function
 
     Public Function CompressMeGzip(ByVal StrData As String) As Byte()
@@ -331,7 +348,7 @@ BailNow:
         ' ToArray so the final compressed block is flushed.
         Dim zipCompress As New System.IO.Compression.GZipStream(strmCompressed, System.IO.Compression.CompressionMode.Compress, True)
         Dim buffer() As Byte = System.Text.Encoding.Default.GetBytes(StrData)
-        zipCompress.Write(buffer, 0, StrData.Length)
+        zipCompress.Write(buffer, 0, buffer.Length)
         zipCompress.Close()
         Return strmCompressed.ToArray()
     End Function
@@ -388,7 +405,8 @@ Public Class Web
         ' The page is the text between the first two spaces. For "GET /a.htm?x=1 HTTP/1.1" this
         ' gives "/a.htm" as the page and "x=1" as the form data.
         WebGet.mPage = Mid(Strdata, intFE + 1, IntFW - intFE - 1)
-        ' With no "?" the index 1 does not exist, so FormData is not updated.
+        ' With no "?" the index 1 does not exist, so FormData stays empty.
+        WebGet.mFormData = ""
         WebGet.mFormData = Split(WebGet.mPage, "?")(1)
         WebGet.mPage = Split(WebGet.mPage, "?")(0)
         ' HTTP Version
@@ -398,7 +416,11 @@ Public Class Web
         ' User-Agent:
         IntFW = InStr(1, Strdata, "User-Agent:")
         intFE = InStr(IntFW, Strdata, vbNewLine)
-        WebGet.mAgent = Trim(Mid(Strdata, IntFW + 11, intFE - IntFW - 11))
+        If IntFW = 0 Or intFE = 0 Then
+            WebGet.mAgent = ""
+        Else
+            WebGet.mAgent = Trim(Mid(Strdata, IntFW + 11, intFE - IntFW - 11))
+        End If
         ' Requested Host
         IntFW = InStr(1, Strdata, "Host:", CompareMethod.Text)
         intFE = InStr(IntFW + 1, Strdata, vbNewLine, CompareMethod.Text)
@@ -416,23 +438,43 @@ Public Class Web
         ' Accept
         IntFW = InStr(1, Strdata, "Accept:")
         intFE = InStr(IntFW, Strdata, vbNewLine)
-        WebGet.mAccept = Trim(Mid(Strdata, IntFW + 7, intFE - IntFW - 7))
+        If IntFW = 0 Or intFE = 0 Then
+            WebGet.mAccept = ""
+        Else
+            WebGet.mAccept = Trim(Mid(Strdata, IntFW + 7, intFE - IntFW - 7))
+        End If
         ' Accept-Language
         IntFW = InStr(1, Strdata, "Accept-Language:")
         intFE = InStr(IntFW, Strdata, vbNewLine)
-        WebGet.mAcceptLan = Trim(Mid(Strdata, IntFW + 16, intFE - IntFW - 16))
+        If IntFW = 0 Or intFE = 0 Then
+            WebGet.mAcceptLan = ""
+        Else
+            WebGet.mAcceptLan = Trim(Mid(Strdata, IntFW + 16, intFE - IntFW - 16))
+        End If
         ' Accept-Encoding
         IntFW = InStr(1, Strdata, "Accept-Encoding:")
         intFE = InStr(IntFW, Strdata, vbNewLine)
-        WebGet.mEncoding = Trim(Mid(Strdata, IntFW + 16, intFE - IntFW - 16))
+        If IntFW = 0 Or intFE = 0 Then
+            WebGet.mEncoding = ""
+        Else
+            WebGet.mEncoding = Trim(Mid(Strdata, IntFW + 16, intFE - IntFW - 16))
+        End If
         ' Connection
         IntFW = InStr(1, Strdata, "Connection:")
         intFE = InStr(IntFW, Strdata, vbNewLine)
-        WebGet.mConnection = Trim(Mid(Strdata, IntFW + 11, intFE - IntFW - 11))
+        If IntFW = 0 Or intFE = 0 Then
+            WebGet.mConnection = ""
+        Else
+            WebGet.mConnection = Trim(Mid(Strdata, IntFW + 11, intFE - IntFW - 11))
+        End If
         ' Content-Range
         IntFW = InStr(1, Strdata, "Content-Range:")
         intFE = InStr(IntFW, Strdata, vbNewLine)
-        WebGet.mContentRange = Trim(Mid(Strdata, IntFW + 14, intFE - IntFW - 14))
+        If IntFW = 0 Or intFE = 0 Then
+            WebGet.mContentRange = 0
+        Else
+            WebGet.mContentRange = Trim(Mid(Strdata, IntFW + 14, intFE - IntFW - 14))
+        End If
         ' Authorization
         IntFW = InStr(1, Strdata, "Authorization: ", CompareMethod.Text)
         intFE = InStr(IntFW, Strdata, vbNewLine)

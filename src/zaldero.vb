@@ -75,9 +75,9 @@ Partial Module Zaldero
                 Console.Write("Reloaded Configuration files and Banned IP's List.. " & vbCrLf)
 
 
-            ElseIf Left(prompt, 11) = "Threadstate" Or Left(prompt, 11) = "threadstate" Then
+            ElseIf (Left(prompt, 11) = "Threadstate" Or Left(prompt, 11) = "threadstate") And IsNumeric(Right(prompt, 1)) Then
                 ' Only the last character of the command is used as the slot index, so only slots
-                ' 0 to 9 can be queried this way.
+                ' 0 to 9 can be queried this way. A command that does not end in a digit is ignored.
                 Console.Write("Thread #" & Right(prompt, 1) & " State: " & _WThread(Right(prompt, 1)).ThreadState.ToString & vbCrLf)
 
             End If
@@ -134,19 +134,24 @@ Partial Module Zaldero
         Dim guid As System.Guid = e.ConnectionGuid
         Dim i As Integer
 
-        ' The data goes to the first idle slot found. If every slot is busy, the loop ends and no
-        ' worker receives it.
-        For i = LBound(_WThread) To UBound(_WThread)
-            If WTWorking(i) = False Then
-                WThread(i).MyData = data
-                WThread(i).MySocket = guid
-                ' The slot is marked busy before the thread is resumed, so a later request cannot
-                ' pick the same slot.
-                WTWorking(i) = True
-                _WThread(i).Resume()
-                Exit For
-            End If
-        Next
+        ' The data goes to the first idle slot whose thread has suspended itself. If every slot is
+        ' busy, it waits until one is idle. The lock keeps two connections from taking one slot.
+        Do
+            SyncLock WTWorking
+                For i = LBound(_WThread) To UBound(_WThread)
+                    If WTWorking(i) = False And _WThread(i).ThreadState = ThreadState.Suspended Then
+                        WThread(i).MyData = data
+                        WThread(i).MySocket = guid
+                        ' The slot is marked busy before the thread is resumed, so a later request
+                        ' cannot pick the same slot.
+                        WTWorking(i) = True
+                        _WThread(i).Resume()
+                        Exit Do
+                    End If
+                Next
+            End SyncLock
+            Thread.Sleep(64)
+        Loop
 
         data = Nothing
         guid = Nothing

@@ -25,6 +25,9 @@ Public Class RulesTests
         Assert.Equal("site:8080", Head.Host)
         Assert.Equal("gzip, deflate", Head.Encoding)
         Assert.Equal("12", Head.ContentLen)
+        ' A head without an Accept-Encoding line gives an empty Encoding, not the last head's.
+        Head.PhaseWebHead("GET / HTTP/1.0" & vbCrLf & "Host: site" & vbCrLf & vbCrLf)
+        Assert.Equal("", Head.Encoding)
     End Sub
 
     <Fact>

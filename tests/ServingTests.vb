@@ -33,6 +33,10 @@ Public Class ServingTests
         Dim Image As String = Zaldero.Request("/docs/bytes.png")
         Assert.Contains("Content-Length: 8192", Image)
         Assert.EndsWith("Content-Type: image/png" & vbCrLf & vbCrLf & Server.Latin1.GetString(Bytes), Image)
+        Zaldero.Write("htdocs/docs/empty.txt", "")
+        Dim Empty As String = Zaldero.Request("/docs/empty.txt")
+        Assert.StartsWith("HTTP/1.0 200 OK", Empty)
+        Assert.EndsWith("Content-Length: 0" & vbCrLf & "Connection: close" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf, Empty)
     End Sub
 
     <Fact>
@@ -59,15 +63,19 @@ Public Class ServingTests
         Assert.StartsWith("HTTP/1.0 200 OK", Enabled)
         Assert.EndsWith(vbCrLf & vbCrLf & "Home", Enabled)
         Dim Disabled As String = Zaldero.Request("/", "off.test:80")
-        Assert.StartsWith("HTTP/1.0 200 OK", Disabled)
+        Assert.StartsWith("HTTP/1.0 403 Unauthorized", Disabled)
         Assert.EndsWith(vbCrLf & vbCrLf & Zaldero.Read("data/e_page/403.e_page"), Disabled)
     End Sub
 
     <Fact>
-    Public Sub AnswersTwoRequestsForOneFileSentTogether()
-        Dim First = Zaldero.Send("/")
-        Dim Second = Zaldero.Send("/")
-        Assert.EndsWith(Zaldero.Read("htdocs/index.html"), Server.Answer(First))
-        Assert.EndsWith(Zaldero.Read("htdocs/index.html"), Server.Answer(Second))
+    Public Sub AnswersEveryRequestWhenAllWorkersAreBusy()
+        ' 20 requests for one file sent together, then 20 more while the workers that served the
+        ' first still hold their slots.
+        For Round As Integer = 1 To 2
+            Dim Clients = Enumerable.Range(0, 20).Select(Function(n) Zaldero.Send("/")).ToArray()
+            For Each Client In Clients
+                Assert.EndsWith(Zaldero.Read("htdocs/index.html"), Server.Answer(Client))
+            Next
+        Next
     End Sub
 End Class
