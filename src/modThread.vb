@@ -58,7 +58,7 @@ tryagain:
         UsingGzip = False
         UsingDeflate = False
         StrAHost = DirectCast(MainSocket(GuidSocket).RemoteHost, System.Net.IPAddress).ToString
-        Headers.PhaseWebHead(StrData)
+        Headers.ParseWebHead(StrData)
         StrFileName = ""
         ECode = 0
 
@@ -391,7 +391,7 @@ Public Class Web
 
     Private WebGet As w_head
 
-    Public Function PhaseWebHead(ByRef Strdata As String) As Boolean
+    Public Function ParseWebHead(ByRef Strdata As String) As Boolean
         Dim strCrypt As String = ""
         Dim intFE As Short
         Dim IntFW As Short

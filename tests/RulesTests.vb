@@ -15,9 +15,9 @@ Public Class RulesTests
     End Sub
 
     <Fact>
-    Public Sub PhaseWebHeadSplitsTheRequestHead()
+    Public Sub ParseWebHeadSplitsTheRequestHead()
         Dim Head As New Web
-        Head.PhaseWebHead("POST /a.htm?x=1 HTTP/1.1" & vbCrLf & "Host: site:8080" & vbCrLf &
+        Head.ParseWebHead("POST /a.htm?x=1 HTTP/1.1" & vbCrLf & "Host: site:8080" & vbCrLf &
             "Accept-Encoding: gzip, deflate" & vbCrLf & "Content-Length: 10" & vbCrLf & vbCrLf)
         Assert.Equal("POST", Head.RequestType)
         Assert.Equal("/a.htm", Head.page)
@@ -26,7 +26,7 @@ Public Class RulesTests
         Assert.Equal("gzip, deflate", Head.Encoding)
         Assert.Equal("12", Head.ContentLen)
         ' A head without an Accept-Encoding line gives an empty Encoding, not the last head's.
-        Head.PhaseWebHead("GET / HTTP/1.0" & vbCrLf & "Host: site" & vbCrLf & vbCrLf)
+        Head.ParseWebHead("GET / HTTP/1.0" & vbCrLf & "Host: site" & vbCrLf & vbCrLf)
         Assert.Equal("", Head.Encoding)
     End Sub
 
