@@ -111,7 +111,7 @@ tryagain:
 
         ' The Content-Type comes from this file, also when a compressed copy of it is sent.
         StrTypeName = StrFileName
-        If GetFileInfo(StrFileName) = "text/html" Or Left(GetFileInfo(StrFileName), 5) = ".image" Then
+        If GetMimeType(StrFileName) = "text/html" Or Left(GetMimeType(StrFileName), 5) = ".image" Then
             Dim elements() As String
             If Compression = True Then
                 ' Items are not trimmed. In "gzip, deflate" the second item is " deflate", so only
@@ -217,7 +217,7 @@ tryagain:
         StrHead = StrHead & vbNewLine & "Accept-Ranges: bytes"
         StrHead = StrHead & vbNewLine & "Content-Length: " & howbig
         StrHead = StrHead & vbNewLine & "Connection: close"
-        StrHead = StrHead & vbNewLine & "Content-Type: " & GetFileInfo(namer)
+        StrHead = StrHead & vbNewLine & "Content-Type: " & GetMimeType(namer)
 
         If UsingGzip = True Then
             StrHead = StrHead & vbNewLine & "Content-Encoding: gzip"
@@ -232,7 +232,7 @@ tryagain:
         Return StrHead
     End Function
 
-    Private Function GetFileInfo(ByRef filename As String) As String
+    Private Function GetMimeType(ByRef filename As String) As String
         Dim ExtVal As String = "text/plain"
         Dim retval As String
         Dim loopnum As Integer
