@@ -22,7 +22,7 @@ Public Class MyThread
         Dim StrError As String
         ' Any runtime error leaves the loop for good. Complete is raised before ShowError, and the
         ' thread then ends.
-        On Error GoTo tryagain
+        On Error GoTo ErrHandler
         Do While Running = True
             If MyData <> Nothing Then
                 StrError = ProcessData(MyData, MyIndex, MySocket)
@@ -41,13 +41,13 @@ Public Class MyThread
         Loop
         RaiseEvent Complete(MyIndex)
         Exit Sub
-tryagain:
+ErrHandler:
         RaiseEvent Complete(MyIndex)
         RaiseEvent ShowError(Err.Description, MyIndex)
     End Sub
 
     Public Function ProcessData(ByVal StrData As String, ByVal IntIndex As Integer, ByVal GuidSocket As Guid) As String
-        On Error GoTo tryagain
+        On Error GoTo ErrHandler
         Dim cIniFile As New IniFile(AppPath & "\data\conf\vhost.cfg")
         Dim StrFileName As String
         Dim StrAHost As String
@@ -146,14 +146,14 @@ tryagain:
             UsingDeflate = False
         End If
         Return BeginTransfer(StrFileName, ECode, GuidSocket, StrTypeName)
-tryagain:
+ErrHandler:
         Return Err.Description
     End Function
 
     Public Function BeginTransfer(ByVal FileOut As String, ByVal ECode As Integer, ByVal GuidSocket As Guid, ByVal TypeName As String) As String
         Dim FileLen As Long
         Dim StartAt As Long
-        On Error GoTo tryagain
+        On Error GoTo ErrHandler
         Dim HaveHead As Boolean = False
         Const PartSize As Long = 8192
         Dim FBuff(PartSize) As Byte
@@ -195,7 +195,7 @@ tryagain:
         FBuff = Nothing
         HaveHead = Nothing
         Return Nothing
-tryagain:
+ErrHandler:
         FileClose(FNum)
         Return Err.Description
     End Function
