@@ -200,7 +200,7 @@ ErrHandler:
         Return Err.Description
     End Function
 
-    Private Function SendHeaders(ByRef howbig As Integer, ByRef namer As String, Optional ByRef e_head As String = "", Optional ByRef ECode As Integer = 0) As String
+    Private Function SendHeaders(ByRef howbig As Integer, ByRef FileName As String, Optional ByRef e_head As String = "", Optional ByRef ECode As Integer = 0) As String
         Dim StrHead As String
         If ECode = 404 Then
             StrHead = "HTTP/1.0 " & ECode & " Not Found"
@@ -217,7 +217,7 @@ ErrHandler:
         StrHead = StrHead & vbNewLine & "Accept-Ranges: bytes"
         StrHead = StrHead & vbNewLine & "Content-Length: " & howbig
         StrHead = StrHead & vbNewLine & "Connection: close"
-        StrHead = StrHead & vbNewLine & "Content-Type: " & GetMimeType(namer)
+        StrHead = StrHead & vbNewLine & "Content-Type: " & GetMimeType(FileName)
 
         If UsingGzip = True Then
             StrHead = StrHead & vbNewLine & "Content-Encoding: gzip"
@@ -511,23 +511,23 @@ Public Class Web
     End Function
 
     Public Function DecodeURL(ByRef TUrl As String) As String
-        Dim [cstr] As String
-        Dim ShoveIt As String
-        Dim intLT As Short
+        Dim StrHex As String
+        Dim StrDecoded As String
+        Dim IntPercent As Short
 
         ' Each pass replaces every occurrence of the first %XX code at once. A non-hex pair raises
         ' an error to the caller.
         Do While InStr(TUrl, "%") <> 0
-            intLT = InStr(TUrl, "%")
-            [cstr] = Mid(TUrl, intLT + 1, 2)
-            TUrl = Replace(TUrl, "%" & [cstr], Chr(CInt("&H" & [cstr])))
+            IntPercent = InStr(TUrl, "%")
+            StrHex = Mid(TUrl, IntPercent + 1, 2)
+            TUrl = Replace(TUrl, "%" & StrHex, Chr(CInt("&H" & StrHex)))
         Loop
         ' TUrl is ByRef, so the caller's string keeps the % decoding but not the "+" to space
         ' step. For example, "a%20b+c" returns "a b c" and leaves the caller with "a b+c".
-        ShoveIt = Replace(TUrl, "+", " ")
-        intLT = Nothing
-        [cstr] = ""
-        Return ShoveIt
+        StrDecoded = Replace(TUrl, "+", " ")
+        IntPercent = Nothing
+        StrHex = ""
+        Return StrDecoded
     End Function
     ' Object Properties
     Public ReadOnly Property Authorization() As String
