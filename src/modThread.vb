@@ -59,7 +59,6 @@ ErrHandler:
         UsingDeflate = False
         StrAHost = DirectCast(MainSocket(GuidSocket).RemoteHost, System.Net.IPAddress).ToString
         Headers.ParseWebHead(StrData)
-        StrFileName = ""
         ECode = 0
 
         StrFileName = Headers.page
@@ -189,11 +188,6 @@ ErrHandler:
             MainSocket.Send(GuidSocket, ".")
         End If
         FileClose(FNum)
-        FNum = Nothing
-        FileLen = Nothing
-        StartAt = Nothing
-        FBuff = Nothing
-        HaveHead = Nothing
         Return Nothing
 ErrHandler:
         FileClose(FNum)
@@ -233,8 +227,7 @@ ErrHandler:
     End Function
 
     Private Function GetMimeType(ByRef filename As String) As String
-        Dim ExtVal As String = "text/plain"
-        Dim retval As String
+        Dim ExtVal As String
         Dim loopnum As Integer
         Dim fileobj As New IniFile(AppPath & "\data\mime.types")
         ' Tries file-name suffixes of length 0 to 6 as keys in the [types] section, and the
@@ -242,22 +235,17 @@ ErrHandler:
         ' "x.html". Suffixes longer than 6 characters are never tried.
         For loopnum = 0 To 6
             ExtVal = fileobj.GetString("types", Right(filename, loopnum), "")
-            If ExtVal <> "" Or ExtVal <> Nothing Then Exit For
+            If ExtVal <> "" Then Exit For
         Next
         ' A name with no matching key is reported as "unknown/binary".
-        If ExtVal = Nothing Or ExtVal = "" Then ExtVal = "unknown/binary"
-        retval = ExtVal
-        ExtVal = Nothing
-        loopnum = Nothing
-        Return retval
+        If ExtVal = "" Then ExtVal = "unknown/binary"
+        Return ExtVal
     End Function
 
     Private Sub WriteAccess(ByVal StrText As String)
         ' Logging failures are ignored so they never stop a transfer.
         On Error Resume Next
         Dim StrAFile As String = AppPath & "\data\logs\Access.log"
-        Dim intFNum As Integer
-        intFNum = FreeFile()
         Dim wFile As IO.StreamWriter
         wFile = New IO.StreamWriter(StrAFile, True)
         wFile.Write(StrText & vbNewLine)
@@ -304,14 +292,12 @@ BailNow:
         Dim StrNoComp As String
         Dim StrCompressed As String
         Dim intFNum As Integer
-        Dim intNum As Integer
         Dim CompDat() As Byte
 
         Try
             ' Each worker has a temp slot of its own, numbered by its index, so no two requests
             ' share one. Any old file in that slot is deleted first.
-            intNum = MyIndex
-            StrCompressed = AppPath & "\data\temp\compressed" & intNum & ".out"
+            StrCompressed = AppPath & "\data\temp\compressed" & MyIndex & ".out"
             intFNum = FreeFile()
 
             If IO.File.Exists(StrCompressed) Then Kill(StrCompressed)
@@ -331,7 +317,7 @@ BailNow:
             FileOpen(intFNum, StrCompressed, OpenMode.Binary)
             FilePut(intFNum, CompDat)
             FileClose(intFNum)
-            Return intNum
+            Return MyIndex
         Catch ex As Exception
             WriteELog("Compression Error: " & Err.Description)
             FileClose(intFNum)
@@ -484,7 +470,6 @@ Public Class Web
         IntFW = InStr(1, strCrypt, " ", CompareMethod.Text)
         ' Keeps the text after the first space. For example, "Basic abc" gives "abc".
         WebGet.mAuthorization = Trim(Mid(strCrypt, IntFW + 1, Len(strCrypt) - IntFW))
-        strCrypt = ""
         ' Cookie:
         IntFW = InStr(1, Strdata, "Cookie:")
         intFE = InStr(IntFW, Strdata, vbNewLine)
@@ -494,8 +479,6 @@ Public Class Web
             WebGet.mCookie = Trim(Mid(Strdata, IntFW + 7, intFE - IntFW - 7))
         End If
         ' Content-Length
-        IntFW = 0
-        intFE = 0
         IntFW = InStr(Strdata, "Content-Length: ")
         If IntFW = 0 Then
             WebGet.mContentLen = 0
@@ -503,11 +486,8 @@ Public Class Web
             intFE = InStr(IntFW, Strdata, vbNewLine)
             ' The stored length is the header value plus 2. For example, "Content-Length: 10"
             ' stores 12.
-            WebGet.mContentLen = Val(CStr(CDbl(Mid(Strdata, IntFW + 16, intFE - IntFW - 16)) + 2))
-            WebGet.mContentLen = Val(CStr(CDbl(Mid(Strdata, IntFW + 16, intFE - IntFW - 16)) + 2))
+            WebGet.mContentLen = CDbl(Mid(Strdata, IntFW + 16, intFE - IntFW - 16)) + 2
         End If
-        IntFW = 0
-        intFE = 0
     End Function
 
     Public Function DecodeURL(ByRef TUrl As String) As String
@@ -525,8 +505,6 @@ Public Class Web
         ' TUrl is ByRef, so the caller's string keeps the % decoding but not the "+" to space
         ' step. For example, "a%20b+c" returns "a b c" and leaves the caller with "a b+c".
         StrDecoded = Replace(TUrl, "+", " ")
-        IntPercent = Nothing
-        StrHex = ""
         Return StrDecoded
     End Function
     ' Object Properties

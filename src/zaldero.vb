@@ -152,10 +152,6 @@ Partial Module Zaldero
             End SyncLock
             Thread.Sleep(64)
         Loop
-
-        data = Nothing
-        guid = Nothing
-        i = Nothing
         Exit Sub
 err:
         WriteELog(Err.Description)
@@ -179,9 +175,6 @@ err:
     Public Sub WriteELog(ByVal StrText As String)
         On Error Resume Next
         Dim LogFile As String = AppPath + "\data\logs\Error.log"
-        Dim i As Integer
-
-        i = FreeFile()
         Dim fs As New StreamWriter(LogFile, True)
 
         fs.Write("[" & Now() & "] " & StrText & vbCrLf)
