@@ -464,7 +464,7 @@ Public Class Web
         ' Authorization
         IntFW = InStr(1, Strdata, "Authorization: ", CompareMethod.Text)
         intFE = InStr(IntFW, Strdata, vbNewLine)
-        If IntFW > 0 And IntFW > 0 Then
+        If IntFW > 0 And intFE > 0 Then
             strCrypt = Trim(Mid(Strdata, IntFW + 15, intFE - IntFW - 15))
         End If
         IntFW = InStr(1, strCrypt, " ", CompareMethod.Text)
