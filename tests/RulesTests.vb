@@ -1,5 +1,5 @@
 ''' <summary>
-''' The rules that the jobs rest on, in-process: settings files and the request head.
+''' Settings files and the request head, read in-process.
 ''' </summary>
 Public Class RulesTests
     <Fact>
