@@ -492,7 +492,6 @@ Public Class Web
 
     Public Function DecodeURL(ByRef TUrl As String) As String
         Dim StrHex As String
-        Dim StrDecoded As String
         Dim IntPercent As Short
 
         ' Each pass replaces every occurrence of the first %XX code at once. A non-hex pair raises
@@ -504,8 +503,7 @@ Public Class Web
         Loop
         ' TUrl is ByRef, so the caller's string keeps the % decoding but not the "+" to space
         ' step. For example, "a%20b+c" returns "a b c" and leaves the caller with "a b+c".
-        StrDecoded = Replace(TUrl, "+", " ")
-        Return StrDecoded
+        Return Replace(TUrl, "+", " ")
     End Function
     ' Object Properties
     Public ReadOnly Property Authorization() As String
